@@ -555,7 +555,7 @@ Partial Public Class frmMain
         For i As Double = barMinValue * 10 To barMaxValue * 10 Step delta
             Dim cnt = 0
             Dim cntPerMin = 0
-            For Each val In cList
+            For Each val As Long In cList
                 ' cnt counts comments within MSG_SHOW_TIME before the sample point, cntPerMin
                 ' those within the last 60000.
                 If val * 10 < i AndAlso val * 10 > i - MSG_SHOW_TIME Then

@@ -50,26 +50,12 @@ Partial Public Class frmMain
         Public fTransitionOnMaximized As Boolean
     End Structure
     <StructLayout(LayoutKind.Sequential)>
-    Private Structure RECT
+    Private Structure NATIVE_RECT
         Public left As Integer
         Public top As Integer
         Public right As Integer
         Public bottom As Integer
     End Structure
-    <DllImport("user32.dll", EntryPoint:="GetWindowRect")>
-    Private Shared Function GetWindowRect(ByVal hwnd As IntPtr, ByRef lpRect As RECT) As Integer
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="MoveWindow")>
-    Private Shared Function MoveWindow(ByVal hWnd As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Boolean) As Boolean
-    End Function
-
-    <DllImport("user32.dll", EntryPoint:="IsIconic")>
-    Private Shared Function IsIconic(ByVal hWnd As IntPtr) As Boolean
-    End Function
-    <DllImport("user32.dll", EntryPoint:="IsZoomed")>
-    Private Shared Function IsZoomed(ByVal hWnd As IntPtr) As Boolean
-    End Function
 
     Public Sub InitializeComponent()
         If _contentLoaded Then
@@ -236,7 +222,7 @@ Partial Public Class frmMain
                     If IsIconic(p.MainWindowHandle) = False And IsZoomed(p.MainWindowHandle) = False Then
                         Dim bPreActualWidth As Double = ActualWidth
                         Dim bPreActualHeight As Double = ActualHeight
-                        Dim bRect As New RECT()
+                        Dim bRect As New NATIVE_RECT()
                         GetWindowRect(p.MainWindowHandle, bRect)
 
                         ' Screen coordinates are inset by the margins. A target spanning left 100

@@ -99,7 +99,7 @@ Partial Public Class frmMain
     Private conf As New clsConfig()
 
     Private datFileList As New List(Of String)
-    Private windowRect As RECT = New RECT
+    Private windowRect As NATIVE_RECT = New NATIVE_RECT
 
     Private mouseTimer As Long = 0
     Private iOSdisplay As Long = 0
@@ -184,7 +184,7 @@ Partial Public Class frmMain
 
     Private Declare Auto Function PostMessage Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal Msg As UInteger, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Boolean
     Declare Auto Function GetDoubleClickTime Lib "user32.dll" () As Integer
-    Private Declare Function GetWindowRect Lib "user32.dll" (ByVal hwnd As IntPtr, ByRef lpRect As RECT) As Integer
+    Private Declare Function GetWindowRect Lib "user32.dll" (ByVal hwnd As IntPtr, ByRef lpRect As NATIVE_RECT) As Integer
 
     Private Declare Function MoveWindow Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal bRepaint As Boolean) As Boolean
     Private Declare Function IsIconic Lib "user32.dll" (ByVal hWnd As IntPtr) As Boolean

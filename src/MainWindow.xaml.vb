@@ -206,6 +206,7 @@ Partial Public Class frmMain
                                 sc.postDate = el.GetAttribute("date")
                                 sc.dateUsec = el.GetAttribute("date_usec")
                                 sc.thread = el.GetAttribute("thread")
+                                sc.name = el.GetAttribute("name")
                                 sc.premium = el.GetAttribute("premium")
                                 sc.locale = el.GetAttribute("locale")
 

@@ -650,7 +650,7 @@ Partial Public Class frmMain
     ''' with 30 characters gives 50.
     ''' </summary>
     Private Function getCommentOpacity(comment As clsComment) As Integer
-        Dim _OPACITY As Integer = OPACITY
+        Dim _OPACITY As Integer = clsCommon.OPACITY
         If OPACITY_UP = True Then
             If comment.rows = 1 Then
                 _OPACITY -= comment.comment.Length
@@ -667,7 +667,7 @@ Partial Public Class frmMain
     ''' 40 comments gives 60.
     ''' </summary>
     Private Function getScreenOpacity() As Integer
-        Dim _OPACITY As Integer = OPACITY
+        Dim _OPACITY As Integer = clsCommon.OPACITY
 
         _OPACITY = _OPACITY - screenCommentCnt / 2
 

@@ -570,6 +570,7 @@ Partial Public Class frmMain
         For Each comment In clsCommon.commentList
             ' Dropping the bitmap makes the next frame redraw it at the new size.
             comment.img = Nothing                                           '  img削除
+            comment.rows = comment.comment.Split(vbLf).Length               ' 行数
             getCommentSize(comment)
 
             ' minVpos starts at 0, so only negative vpos lower it. barMaxValue changes only when
@@ -585,7 +586,6 @@ Partial Public Class frmMain
             ' MSG_SHOW_TIME. For example, width 200, window 1000, MSG_SHOW_TIME 4000 and interval
             ' 16 give 1200/250 = 4.8.
             comment.inc = (comment.width + Me.ActualWidth) / (clsCommon.MSG_SHOW_TIME / TIMER_INTERVAL) ' フレームあたり移動幅
-            comment.rows = comment.comment.Split(vbLf).Length               ' 行数
 
             Dim lastWait As Double
             If comment.isBSP Then

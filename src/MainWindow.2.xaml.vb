@@ -93,7 +93,10 @@ Partial Public Class frmMain
                     Continue For
                 End If
                 If Not c.name Is Nothing AndAlso c.name.Length > 0 Then
-                    c.comment = c.name + ": " + c.comment
+                    ' The list keeps the same objects on every rebuild, so the name is added once.
+                    If Not c.comment.StartsWith(c.name + ": ") Then
+                        c.comment = c.name + ": " + c.comment
+                    End If
                     c.isPerm = True
                     permUserId.Add(c.userId)
                     For Each sameUserComment In sameUserCommentList
@@ -336,8 +339,8 @@ Partial Public Class frmMain
                     End Try
                 End If
 
-                ' This also matches "/telop show0" and leaves text starting " show0".
-                If c.comment.StartsWith("/telop") Then
+                ' "/telop show0" is left for its own block below.
+                If c.comment.StartsWith("/telop") AndAlso Not c.comment.StartsWith("/telop show0") Then
                     Try
                         c.cmds.Clear()
                         c.isShita = True

@@ -89,6 +89,7 @@ Partial Public Class frmMain
             End If
             If childNode.HasChildNodes Then
                 Call searchChatNode(childNode, cNode)
+                If cNode IsNot Nothing Then Return
             End If
         Next
     End Sub
@@ -157,7 +158,7 @@ Partial Public Class frmMain
             ' Throws when the file has no chat element; the catch reports it and returns False.
             ' Only chat elements sharing this parent are read.
             Dim node0 As XmlNode = chatNode.ParentNode
-            For Each el As XmlElement In node0.ChildNodes
+            For Each el As XmlElement In node0.ChildNodes.OfType(Of XmlElement)()
                 If el.Name = "chat" Then
                     Dim sc As New clsComment
                     ' Keeps the element's live attribute collection; commentFileSave writes these

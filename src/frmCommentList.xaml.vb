@@ -244,11 +244,11 @@ Public Partial Class frmCommentList
     End Sub
 
     ''' <summary>
-    ''' Every 100 ms, runs scrollTick on the UI thread. Exceptions are ignored so the loop survives,
-    ''' for example, a dispatcher that has shut down after Close.
+    ''' Every 100 ms, runs scrollTick on the UI thread, until the window's dispatcher shuts down
+    ''' after Close. Exceptions are ignored so the loop survives them.
     ''' </summary>
     Private Sub gameLoop()
-        Do While True
+        Do While Not Me.Dispatcher.HasShutdownStarted
             Thread.Sleep(100)
             Try
                 Me.Dispatcher.Invoke(New scrollTickDelegate(AddressOf Me.scrollTick))
@@ -455,7 +455,7 @@ Public Partial Class frmCommentList
 
         'ゲームループ用スレッド生成
         Dim th As Thread = New Thread(New ThreadStart(AddressOf gameLoop))
-        ' A background thread, so this endless loop does not keep the process alive.
+        ' A background thread, so this loop does not keep the process alive.
         th.IsBackground = True
         th.Start()
     End Sub

@@ -73,6 +73,7 @@ Partial Public Class frmMain
                 blurBehind.hRgnBlur = hRgnBlur
 
                 DwmEnableBlurBehindWindow(hwndS, blurBehind)
+                DeleteObject(hRgnBlur)
             Catch ex As Exception
                 MsgBox(ex.Message)
                 ' On failure the message is shown once and the rest of startup continues without
@@ -577,7 +578,7 @@ Partial Public Class frmMain
                                     pInfo.UseShellExecute = False
                                     ' If this throws, control jumps past Clear and the timestamp
                                     ' update, so the same list is retried on the next 200 ms poll.
-                                    Process.Start(pInfo)
+                                    Process.Start(pInfo).Dispose()
 
                                     bouyomichanCommentList.Clear()
                                     lastWriteTime = fpsTimer.ElapsedMilliseconds

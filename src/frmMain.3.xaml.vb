@@ -548,6 +548,8 @@ Partial Public Class frmMain
         Dim forcePerMin = New List(Of Integer)
 
         Dim delta = (barMaxValue - barMinValue) * 10 / 3600
+        ' An empty range would give a zero step, which never ends the loop; it takes one sample.
+        If delta = 0 Then delta = 1
 
         Dim sw = New System.Diagnostics.Stopwatch
         sw.Start()

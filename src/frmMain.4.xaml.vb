@@ -547,6 +547,7 @@ Partial Public Class frmMain
 
         Dim r As Integer
         Dim ueHeight As Double
+        Dim lastUeHeight As Double      ' 最後のueコメントの縦幅
         Dim shitaHeight As Double
         Dim lastUeVpos As Integer       ' 終了時間がlast_ue_vposより大きければその時間を格納
         Dim lastShitaVpos As Integer    ' 終了時間がlast_shita_vposより大きければその時間を格納
@@ -596,9 +597,9 @@ Partial Public Class frmMain
             ' shitaコメント、ueコメントとその他コメントの分岐
             If comment.isUe Then
                 If lastUeVpos > -1 And (comment.vpos - lastUeVpos) < lastWait / TIMER_INTERVAL Then ' 最後のコメントがlast_wait/timerInterval秒以内に表示
-                    ' The offset grows by each new comment's own height while comments keep
-                    ' arriving within the wait.
-                    ueHeight += comment.height ' 縦幅追加
+                    ' The offset grows by the previous ue comment's height while comments keep
+                    ' arriving within the wait, so each one starts below the last.
+                    ueHeight += lastUeHeight ' 縦幅追加
                 Else
                     ueHeight = 0 'リセット
                 End If
@@ -622,6 +623,7 @@ Partial Public Class frmMain
                     End If
                 End If
                 lastUeVpos = comment.vpos ' 最後に発生したコメントの時間を保存
+                lastUeHeight = comment.height
             ElseIf comment.isShita Then ' shitaコメントの位置調整
                 If lastShitaVpos > -1 And (comment.vpos - lastShitaVpos) < lastWait / TIMER_INTERVAL Then ' 最後のコメントがlast_wait/timerInterval秒以内に表示
                     shitaHeight += comment.height ' 縦幅追加

@@ -90,10 +90,10 @@ Partial Public Class frmMain
             Canvas.SetLeft(lblTime, Me.ActualWidth - lblTime.Width - 5 - 10 + H_MARGIN)
             Canvas.SetTop(lblTime, Me.ActualHeight - lblTime.Height - 3 + V_MARGIN)
 
-            ' The bar takes whatever width the buttons, speed and time labels leave; in a very
-            ' narrow window this goes negative, WPF rejects a negative Width, and the Catch leaves
-            ' the later controls unplaced.
-            lblBarBack.Width = Me.ActualWidth - (lblPlay.Width + 5 + lblStop.Width + 5 + lblPrev.Width + 5 + lblNext.Width + 5 + lblSpeed.Width + lblTime.Width + 15 + 15) - 10 - 5
+            ' The bar takes whatever width the buttons, speed and time labels leave. In a very
+            ' narrow window it keeps 1, since WPF rejects a negative Width and the seek maths
+            ' divides by it.
+            lblBarBack.Width = Math.Max(1, Me.ActualWidth - (lblPlay.Width + 5 + lblStop.Width + 5 + lblPrev.Width + 5 + lblNext.Width + 5 + lblSpeed.Width + lblTime.Width + 15 + 15) - 10 - 5)
             Canvas.SetLeft(lblBarBack, lblPlay.Width + 5 + lblStop.Width + 5 + lblPrev.Width + 5 + lblNext.Width + 5 + lblSpeed.Width + 10 + 15 + H_MARGIN)
             Canvas.SetTop(lblBarBack, Me.ActualHeight - lblBarBack.Height - 10 + V_MARGIN)
 
@@ -382,7 +382,8 @@ Partial Public Class frmMain
 
                     Next
 
-                    If bError = False Then
+                    ' A blank or short line has no date field and adds no chat.
+                    If bError = False AndAlso cnt >= 3 Then
 
                         seq += 1
 

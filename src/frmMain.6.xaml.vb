@@ -167,16 +167,16 @@ Partial Public Class frmMain
         conf.controlPanelDisplayAlways = CONTROL_PANEL_DISPLAY
 
         ' The named mutex serializes config saves between running instances. The wait gives up
-        ' after 10 seconds and the save then proceeds.
+        ' after 10 seconds and the save then proceeds, with no mutex to release.
         Dim mtx As Mutex = New Mutex(False, "commenomi ixtara")
-        mtx.WaitOne(10000)
+        Dim bOwned As Boolean = mtx.WaitOne(10000)
         Try
             conf.save()
         Catch ex As Exception
             ' A failed save is only reported and does not cancel closing.
             MsgBox(ex.Message)
         End Try
-        mtx.ReleaseMutex()
+        If bOwned Then mtx.ReleaseMutex()
 
 
         Dim source As HwndSource = PresentationSource.FromVisual(Me)

@@ -163,6 +163,8 @@ Partial Public Class frmMain
     Private Shared Sub DwmEnableBlurBehindWindow(ByVal hWnd As System.IntPtr, ByRef pBlurBehind As DWM_BLURBEHIND)
     End Sub
 
+    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Boolean
+
     Private Declare Function DwmIsCompositionEnabled Lib "dwmapi.dll" (
         ByRef enabled As Boolean) As Integer
 
@@ -210,7 +212,7 @@ Partial Public Class frmMain
         ' This named mutex is shared by every process that opens the same name. It serialises
         ' reading the config with other instances.
         Dim m As New System.Threading.Mutex(False, "commenomi akpg")
-        m.WaitOne(10000)
+        Dim bOwned As Boolean = m.WaitOne(10000)
         Dim bRet As Boolean = False
         Try
             ' A load exception is shown to the user and counts as a failed load. The window then
@@ -219,7 +221,7 @@ Partial Public Class frmMain
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
-        m.ReleaseMutex()
+        If bOwned Then m.ReleaseMutex()
 
         If bRet = True Then
             ' A width of zero means no geometry was stored, so the size from the window markup is
@@ -553,12 +555,13 @@ Partial Public Class frmMain
 
     Private Sub commentListThread()
         ' An existing list window is reused only while it is still visible. Otherwise a new one is
-        ' created on this thread.
+        ' created on this thread, which pumps its messages until it is closed.
         If fCommentList Is Nothing OrElse fCommentList.IsVisible = False Then
             fCommentList = New frmCommentList
+            AddHandler fCommentList.Closed, Sub(s, e) System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvokeShutdown(System.Windows.Threading.DispatcherPriority.Background)
             fCommentList.Show()
+            System.Windows.Threading.Dispatcher.Run()
         End If
-        System.Windows.Threading.Dispatcher.Run()
 
     End Sub
 

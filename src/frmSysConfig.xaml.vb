@@ -56,8 +56,8 @@ Partial Public Class frmSysConfig
         'フォント選択項目
         With cbFontList
             ' The loop does not stop at a match, so a name listed more than once selects its last
-            ' entry. If the stored name is absent, nothing is selected and saving stops at the
-            ' font line with the input error until a font is chosen.
+            ' entry. If the stored name is absent, nothing is selected and saving stops with the
+            ' input error, before any setting is written, until a font is chosen.
             For i As Integer = 1 To .Items.Count
                 If .Items(i - 1).ToString = clsCommon.FONT_NAME Then
                     .SelectedIndex = i - 1
@@ -222,6 +222,17 @@ Partial Public Class frmSysConfig
             tmpInt = txtOpacity.Text
             ' Opacity is a percentage from 0 to 100 inclusive.
             If tmpInt < 0 Or tmpInt > 100 Then
+                MsgBox("入力値が正しくありません。", MsgBoxStyle.Critical, "エラー")
+                Return
+            End If
+            tmpInt = txtFontSizeRate.Text
+            tmpInt = txtTargetTopMargin.Text
+            tmpInt = txtTargetBottomMargin.Text
+            tmpInt = txtTargetLeftMargin.Text
+            tmpInt = txtTargetRightMargin.Text
+            tmpDbl = txtBouyomichanWaitTime.Text
+            tmpDbl = txtFuchiWidth.Text
+            If cbFontList.SelectedItem Is Nothing Or cbAAFontList.SelectedItem Is Nothing Then
                 MsgBox("入力値が正しくありません。", MsgBoxStyle.Critical, "エラー")
                 Return
             End If

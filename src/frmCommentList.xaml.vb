@@ -179,17 +179,17 @@ Public Partial Class frmCommentList
         Me.Width = COMMENT_LIST_WIDTH
         Me.Height = COMMENT_LIST_HEIGHT
         '設定の反映
-        Dim dic As New List(Of System.Windows.Controls.GridViewColumn)
+        Dim columns As New List(Of System.Windows.Controls.GridViewColumn)
         Dim gv As System.Windows.Controls.GridView = lvCommentList.View
         For Each gvc As System.Windows.Controls.GridViewColumn In gv.Columns
-            dic.Add(gvc)
+            columns.Add(gvc)
         Next
         gv.Columns.Clear()
 
         ' Rebuilds the columns in the saved order. A column whose header is not in the saved list
         ' is not shown.
         For Each colstr As String In COMMENT_LIST_COLUMNS.Split(","c)
-            For Each gvc As System.Windows.Controls.GridViewColumn In dic
+            For Each gvc As System.Windows.Controls.GridViewColumn In columns
                 If colstr = gvc.Header Then
                     gv.Columns.Add(gvc)
                 End If

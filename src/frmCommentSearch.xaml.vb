@@ -117,9 +117,9 @@ Class frmCommentSearch
 
     Private Sub openCommentDetail()
         If selectComment IsNot Nothing Then
-            Dim userCommentList As New frmCommentDetail
-            userCommentList.selectComment = selectComment
-            userCommentList.Show()
+            Dim commentDetail As New frmCommentDetail
+            commentDetail.selectComment = selectComment
+            commentDetail.Show()
         End If
     End Sub
 

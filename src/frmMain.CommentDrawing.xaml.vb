@@ -76,49 +76,49 @@ Partial Public Class frmMain
             Dim textOutline As New FormattedText(comment.comment, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(New FontFamily(fontName), fontStyle, fontWeight, FontStretches.Normal), comment.fontSize, New SolidColorBrush(textColor))
 
             Dim textNormal As New FormattedText(comment.comment, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(New FontFamily(fontName), fontStyle, fontWeight, FontStretches.Normal), comment.fontSize, New SolidColorBrush(comment.colorRGB))
-            Dim drawingVisual As New DrawingVisual()
-            Dim drawingContext As DrawingContext = drawingVisual.RenderOpen()
-
             Dim drawingVisualKage As New DrawingVisual()
             Dim drawingContextKage As DrawingContext = drawingVisualKage.RenderOpen()
+
+            Dim drawingVisual As New DrawingVisual()
+            Dim drawingContext As DrawingContext = drawingVisual.RenderOpen()
 
             ' The shadow offset scales with window height against 1080. For example, a 540 high
             ' client area gives pad 1.
             Dim pad As Double = (2 * formClientHeight / 1080)       ' パディング(影)
             Dim commentOpacity As Integer = getCommentOpacity(comment)
             If commentOpacity < 100 Then
-                drawingContext.PushOpacity(commentOpacity / 100)
                 drawingContextKage.PushOpacity(commentOpacity / 100)
+                drawingContext.PushOpacity(commentOpacity / 100)
             End If
 
             If comment.isBSP = True Then
                 If comment.isNiconamaInfo = True Then
-                    drawingContext.DrawRectangle(New SolidColorBrush(System.Windows.Media.Color.FromArgb(64, 0, 0, 0)), Nothing, New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
-                    drawingContext.DrawRectangle(Nothing, New Pen(New SolidColorBrush(Colors.DarkGray), 1), New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
+                    drawingContextKage.DrawRectangle(New SolidColorBrush(System.Windows.Media.Color.FromArgb(64, 0, 0, 0)), Nothing, New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
+                    drawingContextKage.DrawRectangle(Nothing, New Pen(New SolidColorBrush(Colors.DarkGray), 1), New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
                 Else
-                    drawingContext.DrawRectangle(New SolidColorBrush(System.Windows.Media.Color.FromArgb(192, 255, 255, 255)), Nothing, New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
-                    drawingContext.DrawRectangle(Nothing, New Pen(New SolidColorBrush(Colors.DarkGray), 1), New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
+                    drawingContextKage.DrawRectangle(New SolidColorBrush(System.Windows.Media.Color.FromArgb(192, 255, 255, 255)), Nothing, New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
+                    drawingContextKage.DrawRectangle(Nothing, New Pen(New SolidColorBrush(Colors.DarkGray), 1), New Rect(0, 0, textNormal.WidthIncludingTrailingWhitespace + pad, textNormal.Height + pad))
                 End If
             End If
 
             Dim blurEffect As New BlurEffect()
             blurEffect.Radius = clsCommon.COMMENT_FUCHI * formClientHeight / 1080
 
-            drawingVisual.Effect = blurEffect
+            drawingVisualKage.Effect = blurEffect
 
-            drawingContext.DrawText(textOutline, New Point(pad, pad))
-            If commentOpacity < 100 Then
-                drawingContext.Pop()
-            End If
-            drawingContext.Close()
-            drawingContext = Nothing
-
-            drawingContextKage.DrawText(textNormal, New Point(0, 0))
+            drawingContextKage.DrawText(textOutline, New Point(pad, pad))
             If commentOpacity < 100 Then
                 drawingContextKage.Pop()
             End If
             drawingContextKage.Close()
             drawingContextKage = Nothing
+
+            drawingContext.DrawText(textNormal, New Point(0, 0))
+            If commentOpacity < 100 Then
+                drawingContext.Pop()
+            End If
+            drawingContext.Close()
+            drawingContext = Nothing
 
             ' The pixel size is multiplied by windowDpi while the DPI is 96*windowDpi, so the
             ' logical size stays width+pad. For example, windowDpi 1.5 turns 200 wide into 300
@@ -126,8 +126,8 @@ Partial Public Class frmMain
             Dim bitmap As New RenderTargetBitmap(CInt((textNormal.WidthIncludingTrailingWhitespace + pad) * windowDpi), CInt((textNormal.Height + pad) * windowDpi), 96 * windowDpi, 96 * windowDpi, PixelFormats.Pbgra32)
             ' The blurred copy at (pad,pad) is rendered first, so the sharp text at (0,0) lands on
             ' top and the shadow falls down and right.
-            bitmap.Render(drawingVisual)
             bitmap.Render(drawingVisualKage)
+            bitmap.Render(drawingVisual)
             ' Freezing the bitmap lets the UI thread draw it even though it was built on a pool
             ' thread; drawing visuals are dropped after this.
             bitmap.Freeze()
@@ -542,8 +542,8 @@ Partial Public Class frmMain
         Dim slotHeight As Double = scrnHeight / clsCommon.COMMENT_ROWS          ' スロット高さ
 
         Dim used(clsCommon.COMMENT_ROWS - 1) As Integer                         ' スロット、最後に表示されたコメントの表示開始時間
-        Dim usedHeight(clsCommon.COMMENT_ROWS - 1) As Double                   ' スロット、最後に表示されたコメントの幅
-        Dim usedWidth(clsCommon.COMMENT_ROWS - 1) As Double                    ' スロット、最後に表示されたコメントのフレームあたり移動幅
+        Dim usedWidth(clsCommon.COMMENT_ROWS - 1) As Double                    ' スロット、最後に表示されたコメントの幅
+        Dim usedInc(clsCommon.COMMENT_ROWS - 1) As Double                      ' スロット、最後に表示されたコメントのフレームあたり移動幅
 
         Dim r As Integer
         Dim ueHeight As Double
@@ -667,9 +667,9 @@ Partial Public Class frmMain
                 r = 0
                 ' The body runs at least once, so slot 0 is always tried.
                 Do
-                    ' 最後に表示されたコメントから消失までの時間後(used(r) + usedHeight(r) / usedWidth(r))に表示する場合、
+                    ' 最後に表示されたコメントから消失までの時間後(used(r) + usedWidth(r) / usedInc(r))に表示する場合、
                     ' または表示から画面出現までの時間後に表示する場合（used(r) + comment.width / comment.inc）
-                    If used(r) = -1 Or (used(r) + usedHeight(r) / usedWidth(r) < comment.vpos And used(r) + comment.width / comment.inc < comment.vpos) Then
+                    If used(r) = -1 Or (used(r) + usedWidth(r) / usedInc(r) < comment.vpos And used(r) + comment.width / comment.inc < comment.vpos) Then
                         ' Centered in its slot. For example, slot 60 and height 48 give 6 from the
                         ' slot top.
                         comment.y = r * slotHeight + TOP_MARGIN + (slotHeight - comment.height) / 2
@@ -680,8 +680,8 @@ Partial Public Class frmMain
                             Continue For
                         End If
                         used(r) = comment.vpos
-                        usedHeight(r) = comment.width
-                        usedWidth(r) = comment.inc
+                        usedWidth(r) = comment.width
+                        usedInc(r) = comment.inc
                         Continue For
                     End If
                     ' A multi-line comment steps over as many slots as it has lines.

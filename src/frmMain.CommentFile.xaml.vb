@@ -157,8 +157,8 @@ Partial Public Class frmMain
             Call searchChatNode(clsCommon.commentDoc.DocumentElement, chatNode)
             ' Throws when the file has no chat element; the catch reports it and returns False.
             ' Only chat elements sharing this parent are read.
-            Dim node0 As XmlNode = chatNode.ParentNode
-            For Each el As XmlElement In node0.ChildNodes.OfType(Of XmlElement)()
+            Dim chatParent As XmlNode = chatNode.ParentNode
+            For Each el As XmlElement In chatParent.ChildNodes.OfType(Of XmlElement)()
                 If el.Name = "chat" Then
                     Dim sc As New clsComment
                     ' Keeps the element's live attribute collection; commentFileSave writes these

@@ -293,7 +293,7 @@ Partial Public Class frmMain
             xmlText += "</packet>"
             commentDoc.LoadXml(xmlText)
 
-            Dim org2019min As Long = 0
+            Dim minPostUnixTime As Long = 0
 
             drawCommentFileName = Nothing
             drawCommentFileNameImage = Nothing
@@ -322,7 +322,7 @@ Partial Public Class frmMain
                     Dim post As String = Nothing
                     Dim postDate As DateTime = Nothing
 
-                    Dim postVpos As Long = 0
+                    Dim postUnixTime As Long = 0
 
                     Dim strNo As String = Nothing
 
@@ -351,12 +351,12 @@ Partial Public Class frmMain
                                 Continue For
                             End Try
 
-                            postVpos = getUnixTime(postDate)
+                            postUnixTime = getUnixTime(postDate)
 
                             ' Zero means no post parsed yet, so the first parsed date always
                             ' becomes the starting minimum.
-                            If org2019min = 0 Or org2019min > postVpos Then
-                                org2019min = postVpos
+                            If minPostUnixTime = 0 Or minPostUnixTime > postUnixTime Then
+                                minPostUnixTime = postUnixTime
                             End If
 
                             'userid
@@ -392,7 +392,7 @@ Partial Public Class frmMain
 
                         chatElement.SetAttribute("mail", "")
                         chatElement.SetAttribute("vpos", "")
-                        chatElement.SetAttribute("date", postVpos)
+                        chatElement.SetAttribute("date", postUnixTime)
                         ' seq restarts at 1 for each file, so "no" values repeat when several .dat
                         ' files are dropped together.
                         chatElement.SetAttribute("no", seq)
@@ -415,7 +415,7 @@ Partial Public Class frmMain
                 ' Each vpos is the post's offset from the earliest post in all dropped files,
                 ' times 100; a post 90 later than the earliest gets vpos 9000, and the earliest
                 ' gets 0.
-                posterElement.SetAttribute("vpos", (posterElement.GetAttribute("date") - org2019min) * 100)
+                posterElement.SetAttribute("vpos", (posterElement.GetAttribute("date") - minPostUnixTime) * 100)
 
             Next
 

@@ -252,17 +252,17 @@ Partial Public Class frmMain
         ' Permanent comments stack downward from TOP_MARGIN; each adds its height to the next
         ' row's offset.
         Dim permCommentRow = 0
-        Dim maxRowsF As Boolean = False
-        ' maxRowsF is True only while no NG comment is picked; drawComment then hit-tests each
-        ' drawn comment against ngCommentX/Y. A later hit overwrites an earlier one, so the
+        Dim bFindNgComment As Boolean = False
+        ' bFindNgComment is True only while no NG comment is picked; drawComment then hit-tests
+        ' each drawn comment against ngCommentX/Y. A later hit overwrites an earlier one, so the
         ' comment drawn on top wins.
         If ngComment Is Nothing Then
-            maxRowsF = True
+            bFindNgComment = True
         End If
 
         Dim dispCnt = 0
 
-        Dim draggingComment As clsComment = Nothing
+        Dim lastDrawnComment As clsComment = Nothing
 
         If OPACITY_SCREEN = True Then
             ' This uses screenCommentCnt from the previous frame, since this frame's count is
@@ -286,9 +286,9 @@ Partial Public Class frmMain
                     Dim permCommentW = comment.width
                     Dim permCommentH = comment.height
 
-                    draggingComment = comment
+                    lastDrawnComment = comment
 
-                    drawComment(drawingContext, permCommentX, permCommentY + permCommentRow, comment, maxRowsF, formClientHeight)
+                    drawComment(drawingContext, permCommentX, permCommentY + permCommentRow, comment, bFindNgComment, formClientHeight)
                     dispCnt += 1
                     permCommentRow += permCommentH
                 Else
@@ -313,9 +313,9 @@ Partial Public Class frmMain
                     Dim rectW = comment.width
                     Dim rectH = comment.height
 
-                    draggingComment = comment
+                    lastDrawnComment = comment
 
-                    drawComment(drawingContext, rectX, rectY, comment, maxRowsF, formClientHeight)
+                    drawComment(drawingContext, rectX, rectY, comment, bFindNgComment, formClientHeight)
                     dispCnt += 1
 
                     Continue For
@@ -341,15 +341,15 @@ Partial Public Class frmMain
                         rectW = comment.width
                         rectH = comment.height
 
-                        draggingComment = comment
+                        lastDrawnComment = comment
 
-                        drawComment(drawingContext, rectX, rectY + permCommentRow, comment, maxRowsF, formClientHeight)
+                        drawComment(drawingContext, rectX, rectY + permCommentRow, comment, bFindNgComment, formClientHeight)
                         dispCnt += 1
                         permCommentRow += rectH
                     Else
-                        draggingComment = comment
+                        lastDrawnComment = comment
 
-                        drawComment(drawingContext, rectX, rectY, comment, maxRowsF, formClientHeight)
+                        drawComment(drawingContext, rectX, rectY, comment, bFindNgComment, formClientHeight)
                         dispCnt += 1
                     End If
                 End If
@@ -363,7 +363,7 @@ Partial Public Class frmMain
             drawingContext.Pop()
         End If
 
-        ensureComment = draggingComment
+        ensureComment = lastDrawnComment
         ' The comment list window is notified only when the last drawn comment changes.
         If ensureComment IsNot prevEnsureComment Then
             If fCommentList IsNot Nothing AndAlso fCommentList.IsVisible Then
@@ -551,8 +551,8 @@ Partial Public Class frmMain
         ' An empty range would give a zero step, which never ends the loop; it takes one sample.
         If delta = 0 Then delta = 1
 
-        Dim sw = New System.Diagnostics.Stopwatch
-        sw.Start()
+        Dim yieldTimer = New System.Diagnostics.Stopwatch
+        yieldTimer.Start()
 
         For i As Double = barMinValue * 10 To barMaxValue * 10 Step delta
             Dim cnt = 0
@@ -578,9 +578,9 @@ Partial Public Class frmMain
             End If
 
             ' Cost is samples times comments; a 1 ms sleep every 100 ms yields the CPU.
-            If sw.ElapsedMilliseconds > 100 Then
+            If yieldTimer.ElapsedMilliseconds > 100 Then
                 Thread.Sleep(1)
-                sw.Restart()
+                yieldTimer.Restart()
             End If
         Next
         ' Results are published together; bForceBmpRedraw is set after all are assigned.
@@ -602,7 +602,7 @@ Partial Public Class frmMain
     ''' Draws one comment with its keyword and NG borders, runs the NG hit-test, queues it for
     ''' speech, then picks the outline style.
     ''' </summary>
-    Private Sub drawComment(drawingContext As DrawingContext, x As Double, y As Double, ByRef comment As clsComment, bNgComment As Boolean, formClientHeight As Double)
+    Private Sub drawComment(drawingContext As DrawingContext, x As Double, y As Double, ByRef comment As clsComment, bFindNgComment As Boolean, formClientHeight As Double)
 
         If comment Is keywordComment Then
             drawingContext.DrawRectangle(Nothing, New Pen(Brushes.Aqua, 3), New Rect(x, y, comment.width, comment.height))
@@ -612,7 +612,7 @@ Partial Public Class frmMain
             drawingContext.DrawRectangle(Nothing, New Pen(Brushes.Red, 3), New Rect(x, y, comment.width, comment.height))
         Else
             If bNgCommentSearch Then
-                If bNgComment Then
+                If bFindNgComment Then
                     If ngCommentX > x AndAlso ngCommentX < x + comment.width AndAlso ngCommentY > y AndAlso ngCommentY < y + comment.height Then
                         ngComment = comment
                     End If
@@ -652,16 +652,16 @@ Partial Public Class frmMain
     ''' with 30 characters gives 50.
     ''' </summary>
     Private Function getCommentOpacity(comment As clsComment) As Integer
-        Dim _OPACITY As Integer = clsCommon.OPACITY
+        Dim commentOpacity As Integer = clsCommon.OPACITY
         If OPACITY_UP = True Then
             If comment.rows = 1 Then
-                _OPACITY -= comment.comment.Length
+                commentOpacity -= comment.comment.Length
             End If
         End If
-        If _OPACITY < 20 Then
-            _OPACITY = 20
+        If commentOpacity < 20 Then
+            commentOpacity = 20
         End If
-        Return _OPACITY
+        Return commentOpacity
     End Function
 
     ''' <summary>
@@ -669,14 +669,14 @@ Partial Public Class frmMain
     ''' 40 comments gives 60.
     ''' </summary>
     Private Function getScreenOpacity() As Integer
-        Dim _OPACITY As Integer = clsCommon.OPACITY
+        Dim screenOpacity As Integer = clsCommon.OPACITY
 
-        _OPACITY = _OPACITY - screenCommentCnt / 2
+        screenOpacity = screenOpacity - screenCommentCnt / 2
 
-        If _OPACITY < 20 Then
-            _OPACITY = 20
+        If screenOpacity < 20 Then
+            screenOpacity = 20
         End If
-        Return _OPACITY
+        Return screenOpacity
     End Function
 
 

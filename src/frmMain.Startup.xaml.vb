@@ -144,15 +144,15 @@ Partial Public Class frmMain
         AddHandler configMenu.Click, AddressOf openConfigWindow
         mainMenu.Items.Add(configMenu)
 
-        Dim commandLineOpenerMenu As MenuItem
-        commandLineOpenerMenu = New MenuItem()
-        commandLineOpenerMenu.Header = "コメントファイルを開く"
-        Dim commandLineOpenerImage As Image
-        commandLineOpenerImage = New Image()
-        commandLineOpenerImage.Source = New BitmapImage(New Uri("Images/comeopen3.png", UriKind.Relative))
-        commandLineOpenerMenu.Icon = commandLineOpenerImage
-        AddHandler commandLineOpenerMenu.Click, AddressOf commentFileOpen
-        mainMenu.Items.Add(commandLineOpenerMenu)
+        Dim commentFileOpenMenu As MenuItem
+        commentFileOpenMenu = New MenuItem()
+        commentFileOpenMenu.Header = "コメントファイルを開く"
+        Dim commentFileOpenImage As Image
+        commentFileOpenImage = New Image()
+        commentFileOpenImage.Source = New BitmapImage(New Uri("Images/comeopen3.png", UriKind.Relative))
+        commentFileOpenMenu.Icon = commentFileOpenImage
+        AddHandler commentFileOpenMenu.Click, AddressOf commentFileOpen
+        mainMenu.Items.Add(commentFileOpenMenu)
 
         Dim timeShiftMenu As MenuItem
         timeShiftMenu = New MenuItem()

@@ -220,18 +220,18 @@ Partial Public Class frmMain
                 If p.ProcessName.ToLower = TARGET_PROCESS_NAME.ToLower Then
                     ' A minimized or maximized target is not followed.
                     If IsIconic(p.MainWindowHandle) = False And IsZoomed(p.MainWindowHandle) = False Then
-                        Dim bPreActualWidth As Double = ActualWidth
-                        Dim bPreActualHeight As Double = ActualHeight
-                        Dim bRect As New NATIVE_RECT()
-                        GetWindowRect(p.MainWindowHandle, bRect)
+                        Dim prevActualWidth As Double = ActualWidth
+                        Dim prevActualHeight As Double = ActualHeight
+                        Dim targetRect As New NATIVE_RECT()
+                        GetWindowRect(p.MainWindowHandle, targetRect)
 
                         ' Screen coordinates are inset by the margins. A target spanning left 100
                         ' to right 900 with margins of 10 and 20 gives x = 110 and width = 770.
-                        MoveWindow(New WindowInteropHelper(DirectCast(Me, Window)).Handle, bRect.left + TARGET_LEFT_MARGIN, bRect.top + TARGET_TOP_MARGIN, bRect.right - bRect.left - TARGET_LEFT_MARGIN - TARGET_RIGHT_MARGIN, bRect.bottom - bRect.top - TARGET_BOTTOM_MARGIN - TARGET_TOP_MARGIN, True)
+                        MoveWindow(New WindowInteropHelper(DirectCast(Me, Window)).Handle, targetRect.left + TARGET_LEFT_MARGIN, targetRect.top + TARGET_TOP_MARGIN, targetRect.right - targetRect.left - TARGET_LEFT_MARGIN - TARGET_RIGHT_MARGIN, targetRect.bottom - targetRect.top - TARGET_BOTTOM_MARGIN - TARGET_TOP_MARGIN, True)
 
                         ' Controls are only re-laid out when the size actually changed, so a pure
                         ' move skips that work.
-                        If ActualWidth = bPreActualWidth And ActualHeight = bPreActualHeight Then
+                        If ActualWidth = prevActualWidth And ActualHeight = prevActualHeight Then
                             'exit
                         Else
                             controlPositionReset()

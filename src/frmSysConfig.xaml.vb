@@ -47,8 +47,8 @@ Partial Public Class frmSysConfig
             ' Each family adds all of its localized names, so one family can appear several times,
             ' for example under both its English and Japanese names.
             For Each family As FontFamily In Fonts.SystemFontFamilies
-                For Each typeface As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In family.FamilyNames
-                    .Items.Add(typeface.Value)
+                For Each familyName As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In family.FamilyNames
+                    .Items.Add(familyName.Value)
                 Next
             Next
         End With
@@ -74,8 +74,8 @@ Partial Public Class frmSysConfig
         'AAフォント選択項目（コンボボックスにフォント一覧を追加）
         With cbAAFontList
             For Each family As FontFamily In Fonts.SystemFontFamilies
-                For Each typeface As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In family.FamilyNames
-                    .Items.Add(typeface.Value)
+                For Each familyName As KeyValuePair(Of System.Windows.Markup.XmlLanguage, String) In family.FamilyNames
+                    .Items.Add(familyName.Value)
                 Next
             Next
         End With

@@ -283,7 +283,6 @@ Partial Public Class frmMain
                 If timerCnt >= comment.vpos AndAlso timerCnt <= comment.permCommentDeleteVpos Then
                     Dim permCommentX = 0.0
                     Dim permCommentY = 0.0 + TOP_MARGIN
-                    Dim permCommentW = comment.width
                     Dim permCommentH = comment.height
 
                     lastDrawnComment = comment
@@ -310,8 +309,6 @@ Partial Public Class frmMain
                 If comment.isUe OrElse comment.isShita Then
                     Dim rectX As Double = (winWidth - comment.width) / 2
                     Dim rectY As Double = comment.y
-                    Dim rectW = comment.width
-                    Dim rectH = comment.height
 
                     lastDrawnComment = comment
 
@@ -330,7 +327,6 @@ Partial Public Class frmMain
                 If comment.isUe = False AndAlso comment.isShita = False Then
                     Dim rectX = rectX2
                     Dim rectY = comment.y
-                    Dim rectW = comment.width
                     Dim rectH = comment.height
 
                     ' isPermUser comments keep the scrolling lifetime but are drawn fixed at the
@@ -338,8 +334,6 @@ Partial Public Class frmMain
                     If comment.isPermUser Then
                         rectX = 0
                         rectY = 0 + TOP_MARGIN
-                        rectW = comment.width
-                        rectH = comment.height
 
                         lastDrawnComment = comment
 
@@ -495,8 +489,7 @@ Partial Public Class frmMain
                 End If
             End If
 
-            Dim sz2 As String = hoverTimeContent
-            Dim hoverFormattedText As New FormattedText(sz2, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("MS UI Gothic"), 12, New SolidColorBrush(Colors.Black))
+            Dim hoverFormattedText As New FormattedText(hoverTimeContent, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("MS UI Gothic"), 12, New SolidColorBrush(Colors.Black))
             drawingContext.PushOpacity(0.7)
             drawingContext.DrawRectangle(New SolidColorBrush(Colors.Yellow), Nothing, New Rect(hoverTimeX - (hoverFormattedText.Width / 2) - 2, hoverTimeY - hoverFormattedText.Height - 2 - 2, hoverFormattedText.Width + 4, hoverFormattedText.Height + 4))
             drawingContext.DrawText(hoverFormattedText, New Point(hoverTimeX - (hoverFormattedText.Width / 2), hoverTimeY - hoverFormattedText.Height - 2))

@@ -178,9 +178,6 @@ Partial Public Class frmMain
         End Try
         If bOwned Then mtx.ReleaseMutex()
 
-
-        Dim source As HwndSource = PresentationSource.FromVisual(Me)
-
     End Sub
     Private Sub Window1_StateChanged(sender As Object, e As EventArgs) Handles Me.StateChanged
         ' The custom caption buttons are hidden while maximized and shown again in any other
@@ -227,7 +224,7 @@ Partial Public Class frmMain
 
                         ' Screen coordinates are inset by the margins. A target spanning left 100
                         ' to right 900 with margins of 10 and 20 gives x = 110 and width = 770.
-                        MoveWindow(New WindowInteropHelper(DirectCast(Me, Window)).Handle, targetRect.left + TARGET_LEFT_MARGIN, targetRect.top + TARGET_TOP_MARGIN, targetRect.right - targetRect.left - TARGET_LEFT_MARGIN - TARGET_RIGHT_MARGIN, targetRect.bottom - targetRect.top - TARGET_BOTTOM_MARGIN - TARGET_TOP_MARGIN, True)
+                        MoveWindow(New WindowInteropHelper(Me).Handle, targetRect.left + TARGET_LEFT_MARGIN, targetRect.top + TARGET_TOP_MARGIN, targetRect.right - targetRect.left - TARGET_LEFT_MARGIN - TARGET_RIGHT_MARGIN, targetRect.bottom - targetRect.top - TARGET_BOTTOM_MARGIN - TARGET_TOP_MARGIN, True)
 
                         ' Controls are only re-laid out when the size actually changed, so a pure
                         ' move skips that work.

@@ -361,7 +361,7 @@ Partial Public Class frmMain
         ' The comment list window is notified only when the last drawn comment changes.
         If ensureComment IsNot prevEnsureComment Then
             If fCommentList IsNot Nothing AndAlso fCommentList.IsVisible Then
-                PostMessage(fCommentList.winHandle, 1029, 0, 0)
+                PostMessage(fCommentList.winHandle, WM_USER + 5, 0, 0)
             End If
             prevEnsureComment = ensureComment
         End If

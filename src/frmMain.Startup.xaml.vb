@@ -66,9 +66,9 @@ Partial Public Class frmMain
                 Dim blurBehind As DWM_BLURBEHIND
                 blurBehind = New DWM_BLURBEHIND()
                 blurBehind.fEnable = True
-                ' 1 and 2 are DWM_BB_ENABLE and DWM_BB_BLURREGION, so hRgnBlur is honoured. A
-                ' 0,0,0,0 region is empty, so no area is actually blurred.
-                blurBehind.dwFlags = Convert.ToUInt32(1 Or 2)
+                ' DWM_BB_BLURREGION makes hRgnBlur honoured. A 0,0,0,0 region is empty, so no
+                ' area is actually blurred.
+                blurBehind.dwFlags = DWM_BB_ENABLE Or DWM_BB_BLURREGION
                 Dim hRgnBlur As IntPtr = CType(CreateEllipticRgn(0, 0, 0, 0), IntPtr)
                 blurBehind.hRgnBlur = hRgnBlur
 

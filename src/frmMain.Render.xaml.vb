@@ -113,7 +113,7 @@ Partial Public Class frmMain
                         s = Path.GetFileName(drawCommentFileName) & " - commenomi"
                     End If
 
-                    Dim formattedText As New FormattedText(s, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Meirio UI"), 14, New SolidColorBrush(Colors.White))
+                    Dim formattedText As New FormattedText(s, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Meiryo UI"), 14, New SolidColorBrush(Colors.White))
 
                     Dim bmp As New DrawingVisual()
                     Dim dc = bmp.RenderOpen()
@@ -147,7 +147,7 @@ Partial Public Class frmMain
                 Dim bmp2 As New DrawingVisual()
                 Dim dc2 = bmp2.RenderOpen()
 
-                Dim formattedText As New FormattedText(prevSpeedBtnText, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(New FontFamily("Meirio UI"), FontStyles.Normal, FontWeights.Bold, FontStretches.Normal), 14, New SolidColorBrush(Color.FromArgb(128, 255, 255, 255)))
+                Dim formattedText As New FormattedText(prevSpeedBtnText, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(New FontFamily("Meiryo UI"), FontStyles.Normal, FontWeights.Bold, FontStretches.Normal), 14, New SolidColorBrush(Color.FromArgb(128, 255, 255, 255)))
                 dc2.DrawText(formattedText, New Point(0, 0))
                 dc2.Close()
 

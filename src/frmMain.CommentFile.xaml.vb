@@ -17,12 +17,6 @@ Imports System.Xml.Serialization
 Partial Public Class frmMain
     Inherits Window
 
-#Region " フレームレート確認用カウンタ用 "
-#End Region
-
-#Region "コメントファイルドラッグドロップ時の footer用の文字列"
-
-#End Region
 #Region "コメントファイルを保存する"
     ''' <summary>
     ''' コメントファイルを保存する
@@ -77,7 +71,6 @@ Partial Public Class frmMain
     End Sub
 #End Region
 
-#Region "　"
     ''' <summary>
     ''' Walks the tree depth-first for an element named chat; cNode stays Nothing when none exists.
     ''' </summary>
@@ -93,7 +86,6 @@ Partial Public Class frmMain
             End If
         Next
     End Sub
-#End Region
 
 #Region "ファイルを読み込む"
     Private Sub loadCommentFile(fileName As String)

@@ -24,16 +24,6 @@ Imports commenomi.clsCommon
 Partial Public Class frmMain
     Inherits Window
 
-    'コメントと映像の時間が一致するかの確認用
-
-    '最小化ボタン
-    '最大化ボタン
-    '閉じるボタン
-
-    'コントロールパネルの表示を始めた時間
-
-    'コメント一覧
-
     Private _contentLoaded As Boolean
 
     Public Delegate Sub renderDelegate()

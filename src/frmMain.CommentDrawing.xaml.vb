@@ -537,7 +537,6 @@ Partial Public Class frmMain
     ' コメントデータをループ処理し潜在表示位置とサイズを求める
     '
     Public Sub recompute()
-        Dim scrnWidth As Double = Me.ActualWidth                                ' ウィンドウ幅
         Dim scrnHeight As Double = Me.ActualHeight - TOP_MARGIN-BOTTOM_MARGIN  ' ウィンドウ高さ
         Dim slotHeight As Double = scrnHeight / clsCommon.COMMENT_ROWS          ' スロット高さ
 

@@ -324,8 +324,6 @@ Partial Public Class frmMain
 
                     Dim postUnixTime As Long = 0
 
-                    Dim strNo As String = Nothing
-
                     Dim userId As String = Nothing
                     Dim comment As String = Nothing
                     Dim bError As Boolean = False

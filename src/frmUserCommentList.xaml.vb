@@ -39,7 +39,6 @@ End Class
 Public Class frmUserCommentList
     Public selectComment As clsComment = Nothing
     Dim popupMenu As New System.Windows.Controls.ContextMenu
-    Dim userCommentListMenu As New System.Windows.Controls.MenuItem
     Dim ngUserMenu As New System.Windows.Controls.MenuItem
     Dim ngCommentMenu As New System.Windows.Controls.MenuItem
     Private localCommentList As New List(Of clsComment)
